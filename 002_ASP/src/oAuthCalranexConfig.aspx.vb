@@ -1,0 +1,15 @@
+Imports ObnorelPublic.Helpers
+
+Public Class dev_oAuthCalranex_oAuthCalranexConfig
+    Inherits System.Web.UI.Page
+
+    Private Sub dev_oAuthCalranex_oAuthCalranexConfig_Init(sender As Object, e As EventArgs) Handles Me.Init
+
+        Dim path As String = "C:\NinjaAutoprovAppData\php_prov_db\config.xml"
+        Dim tmp As String = String.Empty
+
+        Dim order As Byte() = ObnorelPublic.Helpers.InOut.FileToByteArray(tmp, path)
+        ObnorelPublic.Helpers.HTTP.ResponseBYTE(order, "config.xml", HTTP.ResponseType.Download, System.Text.Encoding.UTF8)
+
+    End Sub
+End Class
