@@ -1,4 +1,4 @@
-Imports ObnorelPublic.Helpers
+Imports HelpersObnorelPublic
 
 Public Class dev_oAuthCalranex_oAuthCalranexConfig
     Inherits System.Web.UI.Page
@@ -8,8 +8,8 @@ Public Class dev_oAuthCalranex_oAuthCalranexConfig
         Dim path As String = "C:\NinjaAutoprovAppData\php_prov_db\config.xml"
         Dim tmp As String = String.Empty
 
-        Dim order As Byte() = ObnorelPublic.Helpers.InOut.FileToByteArray(tmp, path)
-        ObnorelPublic.Helpers.HTTP.ResponseBYTE(order, "config.xml", HTTP.ResponseType.Download, System.Text.Encoding.UTF8)
+        Dim order As Byte() = HelpersObnorelPublic.InOut.FileToByteArray(tmp, path)
+        HelpersObnorelPublic.HTTP.ResponseBYTE(order, "config.xml", HTTP.ResponseType.Download, System.Text.Encoding.UTF8)
 
     End Sub
 End Class
