@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeFile="oAuthCalranexConfig.aspx.vb" Inherits="dev_oAuthCalranex_oAuthCalranexConfig" %>
+<%@ Page AutoEventWireup="false" Inherits="dev_oAuthCalranex_oAuthCalranexConfig" %>
 
 <!DOCTYPE html>
 

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="license.aspx.vb" Inherits="licensing_calranex_v3_mia_license" %>
+<%@ Page AutoEventWireup="false" Inherits="licensing_calranex_v3_mia_license" %>
 <!--MELVAREX-URL-IS-VALID-->
 <!DOCTYPE html>
 

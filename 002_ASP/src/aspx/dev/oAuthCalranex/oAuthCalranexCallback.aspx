@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" CodeFile="oAuthCalranexCallback.aspx.vb" Inherits="dev_oAuthCalranex_oAuthCalranexCallback" %>
+<%@ Page AutoEventWireup="false" Inherits="dev_oAuthCalranex_oAuthCalranexCallback" %>
 
 <!DOCTYPE html>
 
