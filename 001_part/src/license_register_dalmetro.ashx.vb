@@ -76,7 +76,7 @@ Public Class license_register_dalmetro
 
         If Not (ResponsePList Is Nothing) AndAlso ResponsePList.Length > 0 Then
             response.LicenseKey = System.Convert.ToBase64String(ResponsePList, Base64FormattingOptions.None)
-            response.SoftphoneAPI = HelpersLicensing_2015.BuildXmlSoftphoneApi(urlParams.SessionID, HelpersLicenseForm.SoftphoneApiResponses.License, True, True)
+            response.SoftphoneAPI = HelpersLicensing_2015.BuildXmlSoftphoneApi(urlParams.SessionID, HelpersLicenseForm.SoftphoneApiResponses.ImportLicense, True, True)
         End If
 
         json.ResponseJSonObject(response)

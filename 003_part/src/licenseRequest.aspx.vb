@@ -555,8 +555,8 @@ Partial Public Class licenseRequest
         End If
 
         Dim xmlDocument As XmlDocument = XML.XmlBuilder.XmlInitXmlDoc("NinjaAutoprov")
-        Dim Node1 As Xml.XmlNode
-        Dim Node2 As Xml.XmlNode
+        Dim Node1 As System.Xml.XmlNode
+        Dim Node2 As System.Xml.XmlNode
 
 
         '
@@ -699,7 +699,7 @@ Partial Public Class licenseRequest
 
     Private Sub ResponseXML(QS As QueryString)
         Dim xmlDocument As XmlDocument = XML.XmlBuilder.XmlInitXmlDoc("NinjaAutoprov")
-        Dim Node1 As Xml.XmlNode
+        Dim Node1 As System.Xml.XmlNode
 
 
         '

@@ -10,8 +10,8 @@ Public Class dev_tempCalranexAutoConfig_tempCalranexAutoConfig
 
     Private Sub dev_tempCalranexAutoConfig_tempCalranexAutoConfig_Init(sender As Object, e As EventArgs) Handles Me.Init
 
-        Dim node_AccountConnectionLoadBalancing, node_SIPAccounts, node As Xml.XmlNode
-        Dim xmlDoc As Xml.XmlDocument = HelpersObnorelPublic.XML.XmlBuilder.XmlInitXmlDoc("root")
+        Dim node_AccountConnectionLoadBalancing, node_SIPAccounts, node As System.Xml.XmlNode
+        Dim xmlDoc As System.Xml.XmlDocument = HelpersObnorelPublic.XML.XmlBuilder.XmlInitXmlDoc("root")
         node = HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xmlDoc, xmlDoc.ChildNodes(1), "provisioning", "")
 
         node_SIPAccounts = HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xmlDoc, node, "SIPAccounts", "")
@@ -62,8 +62,8 @@ Public Class dev_tempCalranexAutoConfig_tempCalranexAutoConfig
         HelpersObnorelPublic.HTTP.ResponseBYTE(bytes, "data.xml", HelpersObnorelPublic.HTTP.ResponseType.TextXml, System.Text.Encoding.UTF8, True, True)
     End Sub
 
-    Private Sub AppendSipAccount(xmlDoc As Xml.XmlDocument, node_SIPAccounts As Xml.XmlNode, UniqueIDOfAccount As String, SettSIPAccountEditable As Boolean, params As List(Of Tuple(Of String, String)))
-        Dim node_SIPAccounts_SIPAccount As Xml.XmlNode
+    Private Sub AppendSipAccount(xmlDoc As System.Xml.XmlDocument, node_SIPAccounts As System.Xml.XmlNode, UniqueIDOfAccount As String, SettSIPAccountEditable As Boolean, params As List(Of Tuple(Of String, String)))
+        Dim node_SIPAccounts_SIPAccount As System.Xml.XmlNode
 
         Dim attributes As New List(Of HelpersObnorelPublic.XML.XmlBuilder.XmlNodeAttribute) From {
             New HelpersObnorelPublic.XML.XmlBuilder.XmlNodeAttribute("table", "tblSettingsSIPAccountsValues"),

@@ -47,6 +47,10 @@ Public Class HelpersLicenseForm
         NotSet
         TfrmSettingsEditor
         TfrmLicenseSplash
+        AADC_IPPHONE_CONFIGURE
+        AADC_SETTINGS
+        InstanceSettings
+        Softphone
     End Enum
     Public Enum SoftphoneApiResponses
         NotSet
@@ -362,6 +366,10 @@ Public Class HelpersLicenseForm
     End Function
 
     Public Class Formatting
+        ''' <summary>The time stamp form of the licence commands: yyyyMMddHHmmss.</summary>
+        Public Shared Function AprDate(value As DateTime) As String
+            Return value.ToString("yyyyMMddHHmmss")
+        End Function
         ''' <summary>
         ''' Splits the key into complete groups of four, at most five groups; leftover characters
         ''' are dropped. "ABCDEFGHIJ" gives "ABCD-EFGH", and Nothing or "" gives "".

@@ -1,0 +1,39 @@
+Imports System.IO
+Imports System.Xml.Serialization
+
+Namespace AutoprovLibs.v2.Config
+
+    Public Module ConfigFile
+
+        ''' <summary>
+        ''' The global configuration from App_Data/config.xml (plain XML of Structures.Config),
+        ''' cached per index until reload is asked. A missing file gives the defaults.
+        ''' </summary>
+        Public Function GetConfig(reload As Boolean, index As Integer) As AutoprovLibs.v2.Structures.Config
+            Dim cacheKey As String = "AppVarName_Config_" & index
+            Dim config As AutoprovLibs.v2.Structures.Config = TryCast(HttpRuntime.Cache(cacheKey), AutoprovLibs.v2.Structures.Config)
+            If config Is Nothing OrElse reload Then
+                Dim fileName As String = Path.Combine(HttpRuntime.AppDomainAppPath, "App_Data", "config.xml")
+                If File.Exists(fileName) Then
+                    Using stream As New FileStream(fileName, FileMode.Open, FileAccess.Read)
+                        config = New XmlSerializer(GetType(AutoprovLibs.v2.Structures.Config)).Deserialize(stream)
+                    End Using
+                Else
+                    config = New AutoprovLibs.v2.Structures.Config
+                End If
+                HttpRuntime.Cache(cacheKey) = config
+            End If
+            Return config
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace AutoprovLibs.v2.Config.Enums
+
+    Public Enum ServerSyncType
+        PhoneLicenses = 0
+    End Enum
+
+End Namespace
