@@ -410,11 +410,11 @@ Public Class global_quickvalidation
                 End If
 
                 If String.IsNullOrEmpty(LicenseKey) Then
-                    Exceptions.Add(New QueryString.qsException(QueryString.ExceptionCode.phone_id_not_defined_in_encrypted_data, Nothing))
+                    Exceptions.Add(New QueryString.qsException(QueryString.ExceptionCode.license_key_not_defined_in_encrypted_data, Nothing))
                 End If
 
                 If String.IsNullOrEmpty(LICID) Then
-                    Exceptions.Add(New QueryString.qsException(QueryString.ExceptionCode.license_key_not_defined_in_encrypted_data, Nothing))
+                    Exceptions.Add(New QueryString.qsException(QueryString.ExceptionCode.phone_id_not_defined_in_encrypted_data, Nothing))
                 End If
 
             Catch ex As Exception

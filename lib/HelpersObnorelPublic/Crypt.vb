@@ -1,16 +1,21 @@
 Namespace HelpersObnorelPublic.Crypt
 
-    ''' <summary>AES (PKCS7 padding) with key and IV given as text, turned into bytes by the given encoding.</summary>
+    ''' <summary>
+    ''' AES (PKCS7 padding) with key and IV given as text, turned into bytes by the given encoding and
+    ''' cut or filled with zero bytes to the key size and the block size (no text counts as empty).
+    ''' </summary>
     Public Class AES
-        Private ReadOnly pKey As Byte()
-        Private ReadOnly pIV As Byte()
+        Private pKey As Byte()
+        Private pIV As Byte()
         Private ReadOnly pKeySize As Integer
         Private ReadOnly pMode As System.Security.Cryptography.CipherMode
         Private ReadOnly pEncoding As System.Text.Encoding
 
         Public Sub New(key As String, iv As String, keySize As Integer, mode As System.Security.Cryptography.CipherMode, encoding As System.Text.Encoding)
-            pKey = encoding.GetBytes(key)
-            pIV = encoding.GetBytes(iv)
+            pKey = encoding.GetBytes(If(key, ""))
+            pIV = encoding.GetBytes(If(iv, ""))
+            ReDim Preserve pKey(keySize \ 8 - 1)
+            ReDim Preserve pIV(15)
             pKeySize = keySize
             pMode = mode
             pEncoding = encoding
