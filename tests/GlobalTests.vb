@@ -180,4 +180,30 @@ Public Class GlobalTests
         Assert.NotEmpty(IO.Directory.GetFiles(Site.HostPath("C:\NinjaAutoprovAppData\logs\global"), "collectandclearincomingpolls_*.log"))
     End Sub
 
+    <Fact>
+    Public Sub MasterLicenseOnlineCheckCountsTheRefusalAndForcesDemo()
+        Dim standIn = If(Environment.GetEnvironmentVariable("STANDIN_URL"), "http://127.0.0.1:8091/")
+        Site.UseLicense(Sub(lic)
+                            Dim check = lic.Element("MasterLicenseOnlineCheck")
+                            check.Element("Enabled").Value = "true"
+                            check.Element("URL").Value = standIn & "masterlicensecheck.aspx?check"
+                            check.Element("TimerMinutes").Value = "1"
+                            check.Element("MaxFailuresEnabled").Value = "1"
+                        End Sub)
+        Try
+            Site.Get("/any.aspx")
+            Dim licenseFile = IO.Path.Combine(Site.SiteDir, "App_Data", "license.xml")
+            Dim rewritten As XElement = Nothing
+            For i = 1 To 150
+                Threading.Thread.Sleep(1000)
+                rewritten = XDocument.Load(licenseFile).Root
+                If rewritten.Element("forceIsDemo").Value = "true" Then Exit For
+            Next
+            Assert.Equal("1", rewritten.Element("MasterLicenseOnlineCheck").Element("FailuresCounter").Value)
+            Assert.Equal("true", rewritten.Element("forceIsDemo").Value)
+        Finally
+            Site.UseLicense(Nothing)
+        End Try
+    End Sub
+
 End Class
