@@ -191,10 +191,11 @@ Public Class GlobalTests
                             check.Element("MaxFailuresEnabled").Value = "1"
                         End Sub)
         Try
-            Site.Get("/any.aspx")
             Dim licenseFile = IO.Path.Combine(Site.SiteDir, "App_Data", "license.xml")
             Dim rewritten As XElement = Nothing
             For i = 1 To 150
+                ' Requests keep coming as on a site in use: the expired timer is noticed on the next one.
+                Site.Get("/any.aspx")
                 Threading.Thread.Sleep(1000)
                 rewritten = XDocument.Load(licenseFile).Root
                 If rewritten.Element("forceIsDemo").Value = "true" Then Exit For

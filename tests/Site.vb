@@ -38,15 +38,19 @@ Public Module Site
         RestartApplication()
     End Sub
 
+    ''' <summary>Touches web.config and waits until the new application answers three pings in a row.</summary>
     Public Sub RestartApplication()
         IO.File.SetLastWriteTimeUtc(IO.Path.Combine(SiteDir, "web.config"), DateTime.UtcNow)
-        Threading.Thread.Sleep(1500)
-        For i = 1 To 60
+        Threading.Thread.Sleep(3000)
+        Dim answered = 0
+        For i = 1 To 240
             Try
-                If Site.Get("/ping.aspx").IsSuccessStatusCode Then Exit For
+                answered = If(Site.Get("/ping.aspx").IsSuccessStatusCode, answered + 1, 0)
             Catch
+                answered = 0
             End Try
-            Threading.Thread.Sleep(1000)
+            If answered = 3 Then Exit For
+            Threading.Thread.Sleep(500)
         Next
     End Sub
 

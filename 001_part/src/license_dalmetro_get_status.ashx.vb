@@ -34,7 +34,7 @@ Public Class license_dalmetro_get_status
         Else
             ' Handle Registration State
             Dim RegistationState As HelpersAutoprov.Enums.PhoneStatus = HelpersAutoprov.LICID.GetPhoneStatus(jugglerkey, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, False)
-            If RegistationState = 0 Then
+            If RegistationState <> HelpersAutoprov.Enums.PhoneStatus.ok Then
                 ResponseStatus1 = AutoprovLibs.Breath.ResponseStatus.Error_79501_NotRegistered
             Else
                 ResponseStatus1 = AutoprovLibs.Breath.ResponseStatus.Success_75001_DoStatusRegisteredSuccess

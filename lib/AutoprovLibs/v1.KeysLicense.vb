@@ -120,14 +120,17 @@ Namespace AutoprovLibs.v1
                 Return GetJugglerKey(licenseKey, "", "", licID, licID_Left, previousLicID)
             End Function
 
-            ''' <summary>As above, the key must also belong to the scheme and customer when they are given.</summary>
+            ''' <summary>
+            ''' As above; the key must belong to the customer when one is given. The scheme only chooses
+            ''' among rows of the key (its own row first): whether a key of another scheme fits is for
+            ''' the caller to judge (GenerateKeyAPR: parent scheme, brand numbers).
+            ''' </summary>
             Public Function GetJugglerKey(licenseKey As String, schemeGUID As String, customerNumber As String, licID As String, licID_Left As String, previousLicID As String) As JugglerKey
                 licenseKey = JugglerLicenser.GetClearCode(licenseKey)
                 If licenseKey = "" Then Return New JugglerKey
                 Dim sql As New System.Text.StringBuilder(String.Format("SELECT * FROM `{0}` WHERE LicenseKey=@key", CodesTable()))
-                If schemeGUID > "" Then sql.Append(" AND SchemeGUID=@scheme")
                 If customerNumber > "" Then sql.Append(" AND CustomerNumber=@cunr")
-                sql.Append(" ORDER BY Deleted, CreatedDate DESC LIMIT 1")
+                sql.Append(" ORDER BY SchemeGUID=@scheme DESC, Deleted, CreatedDate DESC LIMIT 1")
                 Dim keys = ReadKeys(sql.ToString, New MySqlParameter("@key", licenseKey), New MySqlParameter("@scheme", If(schemeGUID, "")), New MySqlParameter("@cunr", If(customerNumber, "")))
                 Return If(keys.Count = 0, New JugglerKey, keys(0))
             End Function

@@ -35,11 +35,21 @@ Namespace Queries2
             Return result
         End Function
 
-        ''' <summary>Adds quantity to the key's licence counter.</summary>
+        ''' <summary>True when a key was already requested for this scheme, customer and invoice (deleted ones count).</summary>
+        Public Shared Function HasRequest(schemeGUID As String, customerNumber As String, invoiceNumber As String) As Boolean
+            Return CInt(HelpersObnorelPublic.SQL2.ExecuteScalar(String.Format("SELECT COUNT(*) FROM {0} WHERE SchemeGUID = @schemeGUID AND CustomerNumber = @customerNumber AND InvoiceNumber = @invoiceNumber", CodesTable()),
+                                                                 New MySqlParameter("@schemeGUID", If(schemeGUID, "")),
+                                                                 New MySqlParameter("@customerNumber", If(customerNumber, "")),
+                                                                 New MySqlParameter("@invoiceNumber", If(invoiceNumber, "")))) > 0
+        End Function
+
+        ''' <summary>
+        ''' Confirms the scheme's undeleted key (TaskDone). licenseRequest raises the counter itself with
+        ''' NinjaLicensing.UpdateLicense on both paths, so it is not raised here a second time.
+        ''' </summary>
         Public Shared Function UpdateLicense(internRequest As Boolean, customerGUID As String, schemeGUID As String, customerNumber As String, invoiceNumber As String, licenseKey As String, quantity As Integer) As AutoprovSharedLibs.Licenser.RequestLicense
-            Dim params = KeyParams(schemeGUID, licenseKey)
-            params.Add(New MySqlParameter("@quantity", quantity))
-            Return Update("LicenseCounter = LicenseCounter + @quantity, LicenseCounterOrig = LicenseCounterOrig + @quantity", licenseKey, params)
+            Dim sql As String = String.Format("SELECT COUNT(*) FROM {0} WHERE SchemeGUID = @schemeGUID AND LicenseKey = @licenseKey AND Deleted = 0", CodesTable())
+            Return New AutoprovSharedLibs.Licenser.RequestLicense With {.LicenseKey = licenseKey, .TaskDone = CInt(HelpersObnorelPublic.SQL2.ExecuteScalar(sql, KeyParams(schemeGUID, licenseKey).ToArray)) > 0}
         End Function
 
         ''' <summary>Marks the key as deleted.</summary>
