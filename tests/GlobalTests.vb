@@ -181,7 +181,12 @@ Public Class GlobalTests
     End Sub
 
     <Fact>
-    Public Sub MasterLicenseOnlineCheckCountsTheRefusalAndForcesDemo()
+    Public Sub BackgroundTasksWithShortTimersRunFromTheStartedSite()
+        ' The phone licence sync takes its timer from the settings, the master licence check from the
+        ' licence: both set to one minute. The master check's stand-in refuses.
+        Dim results = IO.Path.Combine(Site.RunDir, "data", "sync_results_" & Guid.NewGuid.ToString("N"))
+        Dim configFile = IO.Path.Combine(Site.SiteDir, "App_Data", "config.xml")
+        IO.File.WriteAllText(configFile, $"<Config><ServerSyncs><ServerSync><Type>PhoneLicenses</Type><IsBgTask>true</IsBgTask><BgTaskTimerInMinutes>1</BgTaskTimerInMinutes><SaveXmlResults>true</SaveXmlResults><XmlResultsFolder>{results}</XmlResultsFolder></ServerSync></ServerSyncs></Config>")
         Dim standIn = If(Environment.GetEnvironmentVariable("STANDIN_URL"), "http://127.0.0.1:8091/")
         Site.UseLicense(Sub(lic)
                             Dim check = lic.Element("MasterLicenseOnlineCheck")
@@ -198,11 +203,14 @@ Public Class GlobalTests
                 Site.Get("/any.aspx")
                 Threading.Thread.Sleep(1000)
                 rewritten = XDocument.Load(licenseFile).Root
-                If rewritten.Element("forceIsDemo").Value = "true" Then Exit For
+                If rewritten.Element("forceIsDemo").Value = "true" AndAlso IO.Directory.Exists(results) AndAlso IO.Directory.GetFiles(results).Length > 0 Then Exit For
             Next
-            Assert.Equal("1", rewritten.Element("MasterLicenseOnlineCheck").Element("FailuresCounter").Value)
+            ' The check may have run more than once while the sync was awaited.
+            Assert.True(CInt(rewritten.Element("MasterLicenseOnlineCheck").Element("FailuresCounter").Value) >= 1)
             Assert.Equal("true", rewritten.Element("forceIsDemo").Value)
+            Assert.Equal("SyncResults", XDocument.Load(IO.Directory.GetFiles(results, "sync_result_*.xml").Single()).Root.Name.LocalName)
         Finally
+            IO.File.Delete(configFile)
             Site.UseLicense(Nothing)
         End Try
     End Sub

@@ -43,7 +43,9 @@ Namespace HelpersObnorelPublic
                 response.AddHeader("Content-Disposition", If(type = ResponseType.Download, "attachment; ", "inline; ") & "filename=" & fileName)
             End If
             If data IsNot Nothing Then response.BinaryWrite(data)
-            If endResponse Then response.End()
+            ' Sent before End: under Mono the abort that End raises can reach the host after the
+            ' handler has caught it, and the answer must be out by then.
+            If endResponse Then response.Flush() : response.End()
         End Sub
 
         ''' <summary>Writes the text (UTF-8, text/plain) as the whole answer of the current request and ends it.</summary>
