@@ -38,14 +38,14 @@ Public Module Site
         RestartApplication()
     End Sub
 
-    ''' <summary>Touches web.config and waits until the new application answers three pings in a row.</summary>
+    ''' <summary>Touches web.config and waits until the new application serves a static file three times in a row.</summary>
     Public Sub RestartApplication()
         IO.File.SetLastWriteTimeUtc(IO.Path.Combine(SiteDir, "web.config"), DateTime.UtcNow)
         Threading.Thread.Sleep(3000)
         Dim answered = 0
         For i = 1 To 240
             Try
-                answered = If(Site.Get("/ping.aspx").IsSuccessStatusCode, answered + 1, 0)
+                answered = If(Site.Get("/js/jquery.ak.js").IsSuccessStatusCode, answered + 1, 0)
             Catch
                 answered = 0
             End Try

@@ -32,7 +32,7 @@ Namespace HelpersObnorelPublic
                                 Optional withFileName As Boolean = True, Optional endResponse As Boolean = True)
             Dim response As HttpResponse = HttpContext.Current.Response
             If HttpContext.Current.Items.Contains(EndedKey) Then
-                response.End()
+                FinishResponse(response)
                 Return
             End If
             If endResponse Then HttpContext.Current.Items(EndedKey) = True
@@ -43,9 +43,25 @@ Namespace HelpersObnorelPublic
                 response.AddHeader("Content-Disposition", If(type = ResponseType.Download, "attachment; ", "inline; ") & "filename=" & fileName)
             End If
             If data IsNot Nothing Then response.BinaryWrite(data)
-            ' Sent before End: under Mono the abort that End raises can reach the host after the
-            ' handler has caught it, and the answer must be out by then.
-            If endResponse Then response.Flush() : response.End()
+            If endResponse Then
+                response.Flush()
+                FinishResponse(response)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Ends the answer. A handler (.ashx) answers as its last step: its request completes without
+        ''' Response.End, whose thread abort Mono may deliver late, into the next request of the thread.
+        ''' Pages and the application's own events end with Response.End, as the code after them relies on.
+        ''' </summary>
+        Private Sub FinishResponse(response As HttpResponse)
+            Dim handler As IHttpHandler = HttpContext.Current.CurrentHandler
+            If handler Is Nothing OrElse TypeOf handler Is System.Web.UI.Page Then
+                response.End()
+            Else
+                response.SuppressContent = True
+                HttpContext.Current.ApplicationInstance.CompleteRequest()
+            End If
         End Sub
 
         ''' <summary>Writes the text (UTF-8, text/plain) as the whole answer of the current request and ends it.</summary>
