@@ -8,7 +8,8 @@ Namespace HelpersObnorelPublic.Data
     ''' </summary>
     Public Module DataTools
 
-        Private Function Cipher(key As String) As Crypt.AES
+        ''' <summary>The cipher of the encrypted forms for the key (the stand-in licence server speaks it too).</summary>
+        Public Function Cipher(key As String) As Crypt.AES
             Dim hash As String = Crypt.SHA.GenerateSHAString(key, Crypt.SHA.SHALength.SHA256)
             Return New Crypt.AES(hash.Substring(0, 32), hash.Substring(31, 16), 256, System.Security.Cryptography.CipherMode.CBC, System.Text.Encoding.UTF8)
         End Function

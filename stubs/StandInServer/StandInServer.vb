@@ -36,7 +36,7 @@ Module StandInServer
             Dim body As New IO.MemoryStream
             context.Request.InputStream.CopyTo(body)
             Dim request As New DataSet
-            request.ReadXml(New IO.MemoryStream(Cipher(key).DecryptData(body.ToArray)))
+            request.ReadXml(New IO.MemoryStream(HelpersObnorelPublic.Data.Cipher(key).DecryptData(body.ToArray)))
             Console.WriteLine("licence request type {0} refused", request.Tables("Data").Rows(0)("RequestType"))
 
             Dim refusal As New AutoprovSharedLibs.Licenser.RequestLicense With {
@@ -44,19 +44,13 @@ Module StandInServer
             Dim stream As New IO.MemoryStream
             Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
             formatter.Serialize(stream, refusal)
-            Write(context, 200, Cipher(key).EncryptData(stream.ToArray))
+            Write(context, 200, HelpersObnorelPublic.Data.Cipher(key).EncryptData(stream.ToArray))
         ElseIf path.EndsWith("/masterlicensecheck.aspx") Then
             Write(context, 404, Text.Encoding.UTF8.GetBytes("Not found"))
         Else
             Write(context, 200, Text.Encoding.UTF8.GetBytes("OK"))
         End If
     End Sub
-
-    ''' <summary>The cipher of HelpersObnorelPublic.Data for the key (what Data.DeserializeObject decrypts).</summary>
-    Private Function Cipher(key As String) As HelpersObnorelPublic.Crypt.AES
-        Dim hash As String = HelpersObnorelPublic.Crypt.SHA.GenerateSHAString(key, HelpersObnorelPublic.Crypt.SHA.SHALength.SHA256)
-        Return New HelpersObnorelPublic.Crypt.AES(hash.Substring(0, 32), hash.Substring(31, 16), 256, System.Security.Cryptography.CipherMode.CBC, Text.Encoding.UTF8)
-    End Function
 
     Private Sub Write(context As HttpListenerContext, status As Integer, data As Byte())
         context.Response.StatusCode = status
