@@ -215,4 +215,47 @@ Public Class GlobalTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub RemoveTerminatedLicensesDeletesTheKeysWhoseTerminationDayHasCome()
+        ' Its timer (two hours) is fixed: the work runs through the member Global calls for it, on the
+        ' site's database connection.
+        Dim scheme = Guid.NewGuid.ToString("N")
+        For Each key In {(Name:="past", Termination:=Now.AddDays(-1)), (Name:="future", Termination:=Now.AddDays(1)), (Name:="none", Termination:=New Date(1899, 12, 31))}
+            Site.Sql("INSERT INTO ninja_keys_license_codes (GUID, SchemeGUID, LicenseKey, DateOfTermination) VALUES (UUID(), @p0, @p1, @p2)", scheme, key.Name, key.Termination)
+        Next
+        HttpContext.Current = New HttpContext(New HttpRequest("", Site.Url & "/", ""), New HttpResponse(IO.TextWriter.Null))
+        HttpContext.Current.Application("AppDbConnections") = HelpersObnorelPublic.SQL2.ReadConfigIni(IO.Path.Combine(Site.SiteDir, "App_Data", "config.ini"))
+        Queries2.ShopLicenses.BG_TASK_RemoveTerminatedLicenses()
+        Dim deleted = Function(key As String) Convert.ToInt64(Site.Sql("SELECT Deleted FROM ninja_keys_license_codes WHERE SchemeGUID=@p0 AND LicenseKey=@p1", scheme, key))
+        Assert.Equal({1L, 0L, 0L}, {deleted("past"), deleted("future"), deleted("none")})
+    End Sub
+
+    <Fact>
+    Public Sub SecondaryServerReadsThePrimarysDatabaseNamedByServerGuid()
+        ' A second connection for the primary server: its database holds a scheme that this server's lacks.
+        Dim primary = Guid.NewGuid.ToString("N"), scheme = Guid.NewGuid.ToString("N")
+        Site.Sql("DROP DATABASE IF EXISTS security_primary")
+        Site.Sql("CREATE DATABASE security_primary")
+        Dim schema = IO.File.ReadAllText(IO.Path.Combine(Site.SiteDir, "..", "..", "db", "schema.sql"))
+        Using connection = Site.Db(), command = New MySqlConnector.MySqlCommand(schema & vbLf & "INSERT INTO terzbautoprov_schemes (GUID, active, trialDays) VALUES (@scheme, 1, 30);", connection)
+            connection.ChangeDatabase("security_primary")
+            command.Parameters.AddWithValue("@scheme", scheme)
+            command.ExecuteNonQuery()
+        End Using
+        Dim configIni = IO.Path.Combine(Site.SiteDir, "App_Data", "config.ini"), shipped = IO.File.ReadAllText(configIni)
+        IO.File.WriteAllText(configIni, shipped & $"{vbLf}[primary]{vbLf}server=127.0.0.1{vbLf}port={If(Environment.GetEnvironmentVariable("DB_PORT"), "3307")}{vbLf}database=security_primary{vbLf}user=root{vbLf}serverid={primary}{vbLf}")
+        Site.UseLicense(Sub(lic) lic.Element("serverType").Value = "Secondary")
+        Try
+            ' The licence page (a page with a session) loads the schemes from the primary's database;
+            ' quick validation then knows the scheme and stops only at its missing import key (1095, not 1091).
+            Site.Get($"/licensing/calranex-v3-mia/license.aspx?server_guid={primary}&id={scheme}")
+            Dim body = Site.Body(Site.Get($"/quickvalidation.aspx?sessionid=s&sch={scheme}"))
+            Assert.Equal("1095", ExceptionCodes(XDocument.Parse(Decrypt(Convert.FromBase64String(body), "", ""))))
+        Finally
+            IO.File.WriteAllText(configIni, shipped)
+            Site.UseLicense(Nothing)
+            Site.Sql("DROP DATABASE security_primary")
+        End Try
+    End Sub
+
 End Class

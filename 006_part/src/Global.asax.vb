@@ -317,7 +317,8 @@ Public Class [Global]
         End If
     End Sub
 
-    Private Sub Global_AcquireRequestState(sender As Object, e As EventArgs) Handles Me.AcquireRequestState
+    ' Wired by its name, after the session module: Handles would run it before the session exists.
+    Private Sub Application_AcquireRequestState(sender As Object, e As EventArgs)
         ''============================================================================================================================================
         ''GLOBAL_ACQUIRE_REQUEST_STATE
         ''============================================================================================================================================
