@@ -55,6 +55,7 @@ Public Class dev_tempCalranexAutoConfig_tempCalranexAutoConfig
             Tuple.Create("RegistrarOutbound", ""),
             Tuple.Create("SIPPortOutbound", "5060")
         }
+        AppendSipAccount(xmlDoc, node_SIPAccounts, "Finotel", True, SIPAccount)
         Dim strXlm As String = HelpersObnorelPublic.XML.Converts.IndentXML(xmlDoc)
 
 
