@@ -17,9 +17,9 @@ Namespace Chilkat
         Public Property ClientSecret As String
         Public Property Scope As String
 
-        ''' <summary>Returns the URL a browser would open to start the authorization code grant.</summary>
+        ''' <summary>Returns the URL a browser would open to start the authorization code grant: the endpoint with its own query.</summary>
         Public Function StartAuth() As String
-            Return AuthorizationEndpoint
+            Return String.Format("{0}?client_id={1}&response_type=code&scope={2}", AuthorizationEndpoint, Uri.EscapeDataString(ClientId), Uri.EscapeDataString(Scope))
         End Function
     End Class
 

@@ -43,7 +43,7 @@ Public Class dev_oAuthCalranex_oAuthCalranex
         Dim apiRequest As WebRequest = WebRequest.Create("https://accounts.placetel.de")
 
         apiRequest.Method = "POST"
-        apiRequest.ContentType = "multipart/form-data"
+        apiRequest.ContentType = "application/json"
         apiRequest.Headers.Add("authorization", "Bearer YOUR_ACCESS_TOKEN")
 
         ' Doubled braces in the format string produce literal braces, so the result is

@@ -44,7 +44,7 @@ Public Class dev_oAuthCalranex_oAuthCalranexCallback
             End Using
         End Using
 
-        Response.Write(String.Format("code: {0}", authenticationCode))
+        Response.Write(String.Format("code: {0}", HttpUtility.HtmlEncode(authenticationCode)))
         Response.Write("<br><br>")
         Response.Write(String.Format("response:<br>{0}", responsestuff))
 
@@ -73,9 +73,9 @@ Public Class dev_oAuthCalranex_oAuthCalranexCallback
         Dim authenticationString As String
 
         With chilkatOauth2
-            ' The endpoint receives the complete URL with its query already filled in, including
-            ' client_id, redirect_uri and scope.
-            .AuthorizationEndpoint = landingUri
+            ' The endpoint is the authorize URL without its query: the library appends client_id,
+            ' redirect_uri and scope itself.
+            .AuthorizationEndpoint = New Uri(landingUri).GetLeftPart(UriPartial.Path)
             .ClientId = g_clientID
             .ClientSecret = g_secret
             .Scope = "read"
