@@ -451,25 +451,26 @@ Partial Public Class licenseRequest
         Try
             ' GetResponse throws a WebException for non-success status codes, so the OK test only
             ' filters out other success codes.
-            Dim response As HttpWebResponse = request.GetResponse
+            Using response As HttpWebResponse = request.GetResponse
 
-            If Not response Is Nothing Then
-                If response.StatusCode = HttpStatusCode.OK Then
-                    Dim responseStream As Stream = response.GetResponseStream
-                    Dim ReadStream As New BinaryReader(responseStream)
-                    ' The body is read as exactly ContentLength bytes, so the reply must carry a
-                    ' Content-Length header.
-                    Dim intContentLength As Integer = Convert.ToInt32(response.ContentLength)
-                    Dim aryBuffer As Byte() = ReadStream.ReadBytes(intContentLength)
+                If Not response Is Nothing Then
+                    If response.StatusCode = HttpStatusCode.OK Then
+                        Dim responseStream As Stream = response.GetResponseStream
+                        Dim ReadStream As New BinaryReader(responseStream)
+                        ' The body is read as exactly ContentLength bytes, so the reply must carry a
+                        ' Content-Length header.
+                        Dim intContentLength As Integer = Convert.ToInt32(response.ContentLength)
+                        Dim aryBuffer As Byte() = ReadStream.ReadBytes(intContentLength)
 
-                    RL = Data.DeserializeObject("", aryBuffer, rndSaltKey_Remote)
+                        RL = Data.DeserializeObject("", aryBuffer, rndSaltKey_Remote)
 
-                    responseStream.Dispose()
-                    responseStream.Close()
-                    response.Dispose()
-                    response.Close()
+                        responseStream.Dispose()
+                        responseStream.Close()
+                        response.Dispose()
+                        response.Close()
+                    End If
                 End If
-            End If
+            End Using
 
         Catch ex As WebException
             Dim aryError As ArrayList
