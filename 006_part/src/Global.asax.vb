@@ -60,12 +60,16 @@ Public Class [Global]
         Dim reqList, reqListQuickValidation As List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)
         reqList = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_HTTPIncomingRequests_Polls")
         Dim requestTimestamp As Long = CLng(Now.Ticks / (10 ^ 7))
-        reqList.RemoveAll(Function(x) x Is Nothing)
-        reqList.RemoveAll(Function(x) x.timestamp < (requestTimestamp - 60))
+        SyncLock reqList
+            reqList.RemoveAll(Function(x) x Is Nothing)
+            reqList.RemoveAll(Function(x) x.timestamp < (requestTimestamp - 60))
+        End SyncLock
 
         reqListQuickValidation = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_HTTPIncomingRequests_QuickValidation")
-        reqListQuickValidation.RemoveAll(Function(x) x Is Nothing)
-        reqListQuickValidation.RemoveAll(Function(x) x.timestamp < (requestTimestamp - 60))
+        SyncLock reqListQuickValidation
+            reqListQuickValidation.RemoveAll(Function(x) x Is Nothing)
+            reqListQuickValidation.RemoveAll(Function(x) x.timestamp < (requestTimestamp - 60))
+        End SyncLock
 
         If (reqPath.EndsWith("ping.aspx")) Then
             With HttpContext.Current.Response
@@ -85,7 +89,9 @@ Public Class [Global]
             ''COUNT the amonut of  //poll.aspx// http requests and discard if over limit
             ''============================================================================================================================================
             Dim REQinList As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest
-            REQinList = reqList.Find(Function(x) x.pathAndQuery = reqPathAndQuery And x.timestamp > (requestTimestamp - 5))
+            SyncLock reqList
+                REQinList = reqList.Find(Function(x) x.pathAndQuery = reqPathAndQuery And x.timestamp > (requestTimestamp - 5))
+            End SyncLock
 
             If REQinList IsNot Nothing Then
                 ''discard request
@@ -101,14 +107,18 @@ Public Class [Global]
             Dim requ As New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest
             requ.timestamp = requestTimestamp
             requ.pathAndQuery = reqPathAndQuery
-            reqList.Add(requ)
+            SyncLock reqList
+                reqList.Add(requ)
+            End SyncLock
 
         ElseIf reqPath.EndsWith("quickvalidation.aspx") Then
             ''============================================================================================================================================
             ''COUNT the amonut of  //quickvalidation.aspx// http requests and discard if over limit
             ''============================================================================================================================================
             Dim REQinList As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest
-            REQinList = reqListQuickValidation.Find(Function(x) x.pathAndQuery = reqPathAndQuery And x.timestamp > (requestTimestamp - 5))
+            SyncLock reqListQuickValidation
+                REQinList = reqListQuickValidation.Find(Function(x) x.pathAndQuery = reqPathAndQuery And x.timestamp > (requestTimestamp - 5))
+            End SyncLock
 
             If REQinList IsNot Nothing Then
                 ''discard request
@@ -124,7 +134,9 @@ Public Class [Global]
             Dim requ As New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest
             requ.timestamp = requestTimestamp
             requ.pathAndQuery = reqPathAndQuery
-            reqListQuickValidation.Add(requ)
+            SyncLock reqListQuickValidation
+                reqListQuickValidation.Add(requ)
+            End SyncLock
         End If
 
         Try
@@ -139,7 +151,10 @@ Public Class [Global]
 
                     Dim tokenList As List(Of AutoprovLibs.v2.Structures.Application.Token)
                     tokenList = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList")
-                    tokenList.Add(New AutoprovLibs.v2.Structures.Application.Token With {.token = token, .timestamp = Now.Ticks})
+                    SyncLock tokenList
+                        tokenList.RemoveAll(Function(x) x.timestamp < Now.AddSeconds(-10).Ticks)
+                        tokenList.Add(New AutoprovLibs.v2.Structures.Application.Token With {.token = token, .timestamp = Now.Ticks})
+                    End SyncLock
 
                     requestToken__AES = HelpersObnorelPublic.Crypt.SHA.GenerateSHAString("YOUR_SHARED_SECRET_HERE", HelpersObnorelPublic.Crypt.SHA.SHALength.SHA256)
                     Dim aes_key, aes_iv As String
@@ -156,14 +171,20 @@ Public Class [Global]
                     tokenList = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList")
 
                     Dim exists As Boolean
-                    exists = (tokenList.Find(Function(x) x.token = requestToken And x.timestamp > Now.AddSeconds(-10).Ticks) IsNot Nothing)
+                    SyncLock tokenList
+                        exists = (tokenList.Find(Function(x) x.token = requestToken And x.timestamp > Now.AddSeconds(-10).Ticks) IsNot Nothing)
+                    End SyncLock
 
                     If exists Then
                         ''remove obsolete tokens
-                        tokenList.RemoveAll(Function(x) x.token = requestToken)
+                        SyncLock tokenList
+                            tokenList.RemoveAll(Function(x) x.token = requestToken)
+                        End SyncLock
 
                         Dim xmlData() As Byte
-                        xmlData = HelpersObnorelPublic.Data.SerializeList(reqList, False, "")
+                        SyncLock reqList
+                            xmlData = HelpersObnorelPublic.Data.SerializeList(reqList, False, "")
+                        End SyncLock
 
                         requestToken__AES = HelpersObnorelPublic.Crypt.SHA.GenerateSHAString("YOUR_SHARED_SECRET_HERE" & requestToken, HelpersObnorelPublic.Crypt.SHA.SHALength.SHA256)
                         Dim aes_key, aes_iv As String
@@ -274,7 +295,7 @@ Public Class [Global]
             CollectAndClearIncomingPolls(True)
 
             With HttpContext.Current.Response
-                .StatusCode = 302
+                .StatusCode = 200
                 .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body>done</body></html>")
                 .End()
             End With
@@ -289,7 +310,7 @@ Public Class [Global]
                 DoBgTask(BgTasks.ImportFromPrimary, CInt(Application("Application_AutoBackupTimer")))
             End If
 
-            If (config.ServerSyncs IsNot Nothing) Then
+            If (config IsNot Nothing AndAlso config.ServerSyncs IsNot Nothing) Then
                 Dim phoneSyncConfig As AutoprovLibs.v2.Structures.Config.ServerSync
                 phoneSyncConfig = config.ServerSyncs.Find(Function(x) x.Type = AutoprovLibs.v2.Config.Enums.ServerSyncType.PhoneLicenses)
                 If phoneSyncConfig IsNot Nothing Then
@@ -638,7 +659,7 @@ Public Class [Global]
                 Dim ba() As Byte
                 Dim ex As String = ""
                 ba = HelpersObnorelPublic.HTTP.RequestBytes(callURL, "", "", "", 240, ex)
-                Dim bytesLength As Integer = IIf(ba Is Nothing, "null", ba.Length)
+                Dim bytesLength As Integer = If(ba Is Nothing, 0, ba.Length)
 
                 For Each conn As HelpersObnorelPublic.SQL2.DB_Connection In Application("AppDbConnections")
                     If conn.ServerID = oPrimServer.ServerGUID Then
@@ -685,7 +706,7 @@ Public Class [Global]
                 End Try
             End If
         Catch ex As Exception
-
+            HelpersAutoprov.Log.WriteLog("Global.asax_SyncPhoneLicenses()", ex.Message)
         End Try
     End Sub
 
