@@ -103,10 +103,10 @@ Public Class license_activate_new_trial
             If XMLLicense Then
                 HelpersLicenseForm.SET_UriReplaced(urlParams, ninjakey.LicenseKey, ninjakey.CustomerNumber)
 
-                HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, urlParams, False, ninjakey, 0, True, ErrorTxt)
+                HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, urlParams, False, ninjakey, AutoprovLibs.v2017.Cloud.Response_Licensing.License.ActionType.Registration, True, ErrorTxt)
             Else
 
-                HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, ResponsePList, urlParams.SessionID, urlParams.Window = 2, ErrorTxt)
+                HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, ResponsePList, urlParams.SessionID, urlParams.Window = HelpersLicenseForm.ParentWindow.TfrmLicenseSplash, ErrorTxt)
             End If
 
         Catch ex As Exception

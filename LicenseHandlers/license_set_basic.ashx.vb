@@ -34,7 +34,7 @@ Public Class license_set_basic
         If XMLLicense Then
             Dim JuggleryKey As AutoprovLibs.v1.KeysLicense.Autoprovisioning.JugglerKey = NewKey.GetJugglerKey(urlParams.LicenseKey, urlParams.LicID, String.Empty, urlParams.PreviousLicID)
             ResponseStatus1 = AutoprovLibs.Breath.ResponseStatus.Error_79666_DatabaseRowNotFound
-            HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, urlParams, True, JuggleryKey, 1, True, ErrorTxt)
+            HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, urlParams, True, JuggleryKey, AutoprovLibs.v2017.Cloud.Response_Licensing.License.ActionType.Unregistration, True, ErrorTxt)
         End If
 
     End Sub

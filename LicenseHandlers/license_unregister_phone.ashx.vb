@@ -49,7 +49,7 @@ Public Class license_unregister_phone
                     Dim JuggleryKey As AutoprovLibs.v1.KeysLicense.Autoprovisioning.JugglerKey = NewKey.GetJugglerKey(Register_Phone.LicenseKey, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID)
                     HelpersAutoprov.Log.LicenseSDK($"UnregisterPhone XXX {JuggleryKey.GUID} {urlParams.LicID}")
                     ResponseStatus1 = handler.UnregisterPhone(JuggleryKey, urlParams.LicID)
-                    HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, urlParams, True, JuggleryKey, 1, False, ErrorTxt)
+                    HelpersLicensing_2015.Response.DoResponse(ResponseStatus1, urlParams, True, JuggleryKey, AutoprovLibs.v2017.Cloud.Response_Licensing.License.ActionType.Unregistration, False, ErrorTxt)
 
                 Else
                     Dim Isbreath As New AutoprovLibs.v3.Calranex

@@ -233,9 +233,8 @@ Partial Public Class licensing_calranex_v3_mia_license_TfrmLicenseSplash
       ' Each call starts 1 second after it is invoked, so every retry from the error handler is
       ' also delayed by 1 second.
       js.AppendLine("     fn_ajax_registerPhone = function() {")
-      ' The key in use is read through its ninja_keys_license_codes form to get the GUID. An empty
-      ' GUID is sent when no key is in use.
-      js.AppendFormat("       window.setTimeout(function(){{ {0} }}, 1000);", jQueryAjax_RegisterPhone(If(pPageSettings.LicenseKeyInUse Is Nothing, String.Empty, CType(pPageSettings.LicenseKeyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).GUID)))
+      ' An empty GUID is sent when no key is in use.
+      js.AppendFormat("       window.setTimeout(function(){{ {0} }}, 1000);", jQueryAjax_RegisterPhone(If(pPageSettings.LicenseKeyInUse Is Nothing, String.Empty, pPageSettings.LicenseKeyInUse.GUID)))
       js.AppendLine("         ")
       js.AppendLine("     }")
 
@@ -354,7 +353,7 @@ Partial Public Class licensing_calranex_v3_mia_license_TfrmLicenseSplash
       ' appends the max-licenses notice.
       js_fnOnSuccess.AppendLine("      } else if (data.Error>'') {")
       js_fnOnSuccess.AppendLine("          check_message = data.Error;")
-      js_fnOnSuccess.AppendFormat("        if ((data.ResponseStatus)=={0}) {{", 3061)
+      js_fnOnSuccess.AppendFormat("        if ((data.ResponseStatus)=={0}) {{", CInt(HelpersAutoprov.Enums.ResponseStatus.NINJA_VALIDATION_MAXPHONES_REACHED))
       js_fnOnSuccess.AppendLine("              $('.div_check_wrapper').append(")
       js_fnOnSuccess.AppendFormat("                $('<div>').html('Max number of licenses reached')")
       js_fnOnSuccess.AppendLine("              );")
@@ -589,7 +588,7 @@ Partial Public Class licensing_calranex_v3_mia_license_TfrmLicenseSplash
                js.AppendFormat("_fn_ak_countdown.init($('#{0}'), '{1}', {2}, '{3}', '{4}', '{5}', '{6}');", div_trialCountdown.ClientID, countdownClass, countdownHtmlOffset, pt_countdown_days, pt_countdown_hours, pt_countdown_minutes, pt_countdown_seconds)
                ' ValidUntil is written as comma-separated numeric arguments, for example "year,
                ' 03, 07, 14, 05, 09". The month is the calendar month, 1 to 12, not zero-based.
-               js.AppendFormat("_fn_ak_countdown.set_date({0:yyyy, MM, dd, HH, mm, ss});", CType(pPageSettings.LicenseKeyInUse, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ValidUntil)
+               js.AppendFormat("_fn_ak_countdown.set_date({0:yyyy, MM, dd, HH, mm, ss});", pPageSettings.LicenseKeyInUse.ValidUntil)
                js.AppendLine("_fn_ak_countdown.start();")
                js.AppendLine("});")
                Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "js_licensing_trial_countdown", js.ToString, True)

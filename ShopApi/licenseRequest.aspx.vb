@@ -324,33 +324,31 @@ Partial Public Class licenseRequest
             '
             ' Update license from database
             '
-            Queries2.NinjaLicensing.UpdateLicense(DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, QueryString.Quantity)
+            Queries2.NinjaLicensing.UpdateLicense(QueryString.JugglerKey.LicenseKey, QueryString.Quantity)
 
-            ' These branches DirectCast JugglerKey to ninja_keys_license_codes. Any other runtime
-            ' type throws InvalidCastException, which Page_Init answers with 1021.
-            ResponseXML(QueryString, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseDate, objLicenseRequest)
+            ResponseXML(QueryString, QueryString.JugglerKey.LicenseKey, QueryString.JugglerKey.LicenseDate, objLicenseRequest)
 
         ElseIf QueryString.RequestType = Enums.ServiceRequestType.DecreaseLicense Then
             '
             ' Delete license from database
             '
-            Queries2.NinjaLicensing.RemoveLicense(QueryString.SchemeGUID, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey)
+            Queries2.NinjaLicensing.RemoveLicense(QueryString.SchemeGUID, QueryString.JugglerKey.LicenseKey)
 
             ' The key and date in the response come from the key read with the request, not from
             ' the result of the removal.
-            ResponseXML(QueryString, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseDate, objLicenseRequest)
+            ResponseXML(QueryString, QueryString.JugglerKey.LicenseKey, QueryString.JugglerKey.LicenseDate, objLicenseRequest)
 
         ElseIf QueryString.RequestType = Enums.ServiceRequestType.Terminate Then
             '
             ' Mark license for termination
             '
-            ResponseXML(QueryString, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseDate, objLicenseRequest)
+            ResponseXML(QueryString, QueryString.JugglerKey.LicenseKey, QueryString.JugglerKey.LicenseDate, objLicenseRequest)
 
         ElseIf QueryString.RequestType = Enums.ServiceRequestType.CancelTermination Then
             '
             ' Cancel termination for a license
             '
-            ResponseXML(QueryString, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, DirectCast(QueryString.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseDate, objLicenseRequest)
+            ResponseXML(QueryString, QueryString.JugglerKey.LicenseKey, QueryString.JugglerKey.LicenseDate, objLicenseRequest)
 
 
 
@@ -385,19 +383,19 @@ Partial Public Class licenseRequest
                 RL = Queries2.ShopLicenses.RequestLicense(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, objLicense.saltKey, QS.BrandID, QS.InvoiceNumber, QS.CustomerNumber, QS.Quantity, 1, QS.Firstname, QS.Lastname, QS.Company, False, False, QS.IsTestRequest)
 
             Case Enums.ServiceRequestType.IncreaseLicense
-                RL = Queries2.ShopLicenses.UpdateLicense(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, DirectCast(QS.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, QS.Quantity)
+                RL = Queries2.ShopLicenses.UpdateLicense(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, QS.JugglerKey.LicenseKey, QS.Quantity)
 
             Case Enums.ServiceRequestType.DecreaseLicense
-                RL = Queries2.ShopLicenses.RemoveLicense(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, DirectCast(QS.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey)
+                RL = Queries2.ShopLicenses.RemoveLicense(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, QS.JugglerKey.LicenseKey)
 
             Case Enums.ServiceRequestType.Terminate
-                RL = Queries2.ShopLicenses.TerminateLicense(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, DirectCast(QS.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, QS.DateOfTermination)
+                RL = Queries2.ShopLicenses.TerminateLicense(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.JugglerKey.LicenseKey, QS.DateOfTermination)
 
             Case Enums.ServiceRequestType.CancelTermination
-                RL = Queries2.ShopLicenses.CancelTermination(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, DirectCast(QS.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey)
+                RL = Queries2.ShopLicenses.CancelTermination(objLicense.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.JugglerKey.LicenseKey)
 
             Case Enums.ServiceRequestType.ResetLicense
-                RL = AutoprovLibs.v2017.Queries.PhoneLicensing.ResetLicense(objLicense, QS.SchemeGUID, DirectCast(QS.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey)
+                RL = AutoprovLibs.v2017.Queries.PhoneLicensing.ResetLicense(objLicense, QS.SchemeGUID, QS.JugglerKey.LicenseKey)
 
         End Select
 
@@ -523,7 +521,7 @@ Partial Public Class licenseRequest
         ' Sent as the enum's integer value, so renumbering ServiceRequestType changes what the
         ' payload means.
         Row("RequestType") = CInt(QS.RequestType)
-        Row("LicenseKey") = DirectCast(QS.JugglerKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey
+        Row("LicenseKey") = QS.JugglerKey.LicenseKey
         Row("SaltKey") = saltKey
         Row("CustomerGUID") = QS.CustomerGUID
         Row("SchemeGUID") = QS.SchemeGUID
