@@ -331,8 +331,8 @@ Public Class [Global]
 
             If orig_license.MasterSync IsNot Nothing Then
                 If orig_license.MasterSync.Enabled AndAlso Not orig_license.MasterSync.IsMasterSyncServer AndAlso orig_license.MasterSync.SyncServers.Count > 0 Then
-                    Dim ServerXObj As AutoprovLibs.ServerLicense.LicMasterSync.SyncServer = orig_license.MasterSync.SyncServers(0)
-                    If ServerXObj.Enabled = True Then DoBgTask(BgTasks.PingMasterSyncServer, 2 * 60 * 60, ServerXObj.SyncServerURL)
+                    Dim syncServer As AutoprovLibs.ServerLicense.LicMasterSync.SyncServer = orig_license.MasterSync.SyncServers(0)
+                    If syncServer.Enabled = True Then DoBgTask(BgTasks.PingMasterSyncServer, 2 * 60 * 60, syncServer.SyncServerURL)
                 End If
             End If
         End If
@@ -786,9 +786,7 @@ Public Class [Global]
         Dim runTask As Boolean
         If Not forceRun Then
             Dim tmp = Now()
-            Dim C1 As Boolean = (tmp.Hour > 0)
-            Dim C2 As Boolean = (tmp.Hour < 4)
-            runTask = (C1 And C2)
+            runTask = (tmp.Hour > 0 And tmp.Hour < 4)
             If Not runTask Then Exit Sub
         End If
 
@@ -820,21 +818,21 @@ Public Class [Global]
             Dim createdBackupTables As Boolean = False
             Dim CREATE_SELECT_DELETE_SQLcmd As Text.StringBuilder
             Dim tmp_tableName, tmpWhere As String
-            Dim tmp_SHA1 As String
+            Dim tmp_text As String
             For Each distinctDate As Date In ar_DISTINCT_DATES
-                tmp_SHA1 = TABLE_POLL_INCOMING_BACKUP_PREFIX & String.Format("{0:yyyy_MM_dd}", distinctDate)
-                tmpWhere = String.Format("TABLE_SCHEMA='{0}' AND TABLE_NAME='{1}'", DB_NAME, tmp_SHA1)
+                tmp_text = TABLE_POLL_INCOMING_BACKUP_PREFIX & String.Format("{0:yyyy_MM_dd}", distinctDate)
+                tmpWhere = String.Format("TABLE_SCHEMA='{0}' AND TABLE_NAME='{1}'", DB_NAME, tmp_text)
                 If HelpersObnorelPublic.SQL2.SELECT_COUNT_FROM_TABLE("INFORMATION_SCHEMA.TABLES", tmpWhere) > 0 Then
                     ''BACKUP TABLE ALREADY EXISTS, MANUAL ACTION REQUIRED
                 Else
                     ''CREATE BACKUP TABLE
                     Dim createTableSQLcmd As New Text.StringBuilder
-                    createTableSQLcmd.AppendFormat("CREATE TABLE `{0}` LIKE `{1}`;", tmp_SHA1, TABLE_POLL_INCOMING)
+                    createTableSQLcmd.AppendFormat("CREATE TABLE `{0}` LIKE `{1}`;", tmp_text, TABLE_POLL_INCOMING)
                     HelpersObnorelPublic.SQL2.ExecuteCommand(createTableSQLcmd)
 
                     CREATE_SELECT_DELETE_SQLcmd = New Text.StringBuilder
                     With CREATE_SELECT_DELETE_SQLcmd
-                        .AppendFormat("INSERT INTO {0} (SELECT * FROM {1} WHERE DATE(CreatedDate)='{2:yyyy-MM-dd}');", tmp_SHA1, TABLE_POLL_INCOMING, distinctDate)
+                        .AppendFormat("INSERT INTO {0} (SELECT * FROM {1} WHERE DATE(CreatedDate)='{2:yyyy-MM-dd}');", tmp_text, TABLE_POLL_INCOMING, distinctDate)
                         .AppendLine()
                         .AppendFormat("DELETE FROM {0} WHERE DATE(CreatedDate)='{1:yyyy-MM-dd}';", TABLE_POLL_INCOMING, distinctDate)
                         .AppendLine()
@@ -848,13 +846,13 @@ Public Class [Global]
             Next
 
             If createdBackupTables Then
-                tmp_SHA1 = String.Format("REPAIR TABLE {0} EXTENDED;", TABLE_POLL_INCOMING)
-                HelpersObnorelPublic.SQL2.ExecuteCommand(tmp_SHA1)
-                sbLOG.AppendLine(tmp_SHA1)
+                tmp_text = String.Format("REPAIR TABLE {0} EXTENDED;", TABLE_POLL_INCOMING)
+                HelpersObnorelPublic.SQL2.ExecuteCommand(tmp_text)
+                sbLOG.AppendLine(tmp_text)
 
-                tmp_SHA1 = String.Format("OPTIMIZE TABLE {0};", TABLE_POLL_INCOMING)
-                HelpersObnorelPublic.SQL2.ExecuteCommand(tmp_SHA1)
-                sbLOG.AppendLine(tmp_SHA1)
+                tmp_text = String.Format("OPTIMIZE TABLE {0};", TABLE_POLL_INCOMING)
+                HelpersObnorelPublic.SQL2.ExecuteCommand(tmp_text)
+                sbLOG.AppendLine(tmp_text)
             End If
 
 
@@ -871,9 +869,9 @@ Public Class [Global]
             sbLOG.AppendLine()
             For Each obj In ar_FOUND_BACKUP_TABLES
                 tmp_tableName = CStr(obj)
-                tmp_SHA1 = tmp_tableName.Substring(TABLE_POLL_INCOMING_BACKUP_PREFIX.Length)
+                tmp_text = tmp_tableName.Substring(TABLE_POLL_INCOMING_BACKUP_PREFIX.Length)
                 Dim backupTableDate As Date
-                backupTableDate = Date.ParseExact(tmp_SHA1, "yyyy_MM_dd", Nothing)
+                backupTableDate = Date.ParseExact(tmp_text, "yyyy_MM_dd", Nothing)
                 If backupTableDate < Today.AddDays(-15) Then
                     ar_DROP_BACKUP_TABLES.Add(tmp_tableName)
                 End If

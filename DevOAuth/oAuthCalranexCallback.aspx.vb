@@ -27,26 +27,26 @@ Public Class dev_oAuthCalranex_oAuthCalranexCallback
 
         ' Request the provisionings with the access token
         Dim requestURI As String = "https://api.placetel.de/v2/provisionings"
-        Dim controller_base As WebRequest = WebRequest.Create(requestURI)
-        controller_base.Method = "GET"
-        controller_base.ContentType = "multipart/form-data"
+        Dim apiRequest As WebRequest = WebRequest.Create(requestURI)
+        apiRequest.Method = "GET"
+        apiRequest.ContentType = "multipart/form-data"
 
-        controller_base.Headers.Add("authorization", "Bearer " & token)
+        apiRequest.Headers.Add("authorization", "Bearer " & token)
 
         ' GetResponse throws a WebException on an error status, so in that case nothing is written
         ' to the page.
-        Dim apiResponse As WebResponse = controller_base.GetResponse()
+        Dim apiResponse As WebResponse = apiRequest.GetResponse()
 
-        Dim responsestuff As String = ""
+        Dim responseText As String = ""
         Using responseStream As Stream = apiResponse.GetResponseStream()
             Using reader As StreamReader = New StreamReader(responseStream, System.Text.Encoding.UTF8)
-                responsestuff = reader.ReadToEnd
+                responseText = reader.ReadToEnd
             End Using
         End Using
 
         Response.Write(String.Format("code: {0}", HttpUtility.HtmlEncode(authenticationCode)))
         Response.Write("<br><br>")
-        Response.Write(String.Format("response:<br>{0}", responsestuff))
+        Response.Write(String.Format("response:<br>{0}", responseText))
 
     End Sub
 

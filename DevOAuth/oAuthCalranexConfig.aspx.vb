@@ -8,8 +8,8 @@ Public Class dev_oAuthCalranex_oAuthCalranexConfig
         Dim path As String = "C:\NinjaAutoprovAppData\php_prov_db\config.xml"
         Dim tmp As String = String.Empty
 
-        Dim order As Byte() = HelpersObnorelPublic.InOut.FileToByteArray(tmp, path)
-        HelpersObnorelPublic.HTTP.ResponseBYTE(order, "config.xml", HTTP.ResponseType.Download, System.Text.Encoding.UTF8)
+        Dim config As Byte() = HelpersObnorelPublic.InOut.FileToByteArray(tmp, path)
+        HelpersObnorelPublic.HTTP.ResponseBYTE(config, "config.xml", HTTP.ResponseType.Download, System.Text.Encoding.UTF8)
 
     End Sub
 End Class
