@@ -23,12 +23,12 @@ Partial Class licensing_calranex_v3_mia_license
         If Consts.g_GLOBAL_LOG Then
             Dim sbl As New StringBuilder
             For Each pi As PropertyInfo In GetType(HelpersLicenseForm.RequestUrlParams).GetProperties.ToList
-                Dim x As Object = pi.GetValue(requestParams)
-                If TypeOf x Is String AndAlso (Not String.IsNullOrEmpty(x)) Then
+                Dim value As Object = pi.GetValue(requestParams)
+                If TypeOf value Is String AndAlso (Not String.IsNullOrEmpty(value)) Then
                     ' A 301-character value is logged as its first 299 characters plus the dots
                     ' marker.
-                    If x.Length > 300 Then x = x.Substring(0, 299) & "........"
-                    sbl.AppendFormat("{0}: {1}", pi.Name, x)
+                    If value.Length > 300 Then value = value.Substring(0, 299) & "........"
+                    sbl.AppendFormat("{0}: {1}", pi.Name, value)
                     sbl.AppendLine()
                 End If
             Next
